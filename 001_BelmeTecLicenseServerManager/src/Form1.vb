@@ -31,8 +31,8 @@ Public Class Form1
         txtServerName.Text = My.Computer.Name
 
 		' Read the saved ini file.
-		If File.Exists(strExePath) AndAlso FileLen(strExePath) > 0 Then
-			Using sr As New StreamReader(strExePath)
+		If File.Exists(strExePath & "\manager.ini") AndAlso FileLen(strExePath & "\manager.ini") > 0 Then
+			Using sr As New StreamReader(strExePath & "\manager.ini")
 				Do While Not sr.EndOfStream
 					strLine = sr.ReadLine()
 					strLine = strLine.TrimStart()
@@ -41,11 +41,11 @@ Public Class Form1
 					If (Not strLine.StartsWith("'")) Then
 						arrayTokens = strLine.Split("="c)
 						Select Case arrayTokens(0).ToUpper()
-							Case "ServerAddress"
+							Case "SERVERADDRESS"
 								txtServerName.Text = arrayTokens(1).TrimStart()
-							Case "ServerPort"
+							Case "SERVERPORT"
 								txtServerPort.Text = arrayTokens(1).TrimStart()
-							Case "ServerPublicKey"
+							Case "SERVERPUBLICKEY"
 								txtPublicKey.Text = arrayTokens(1).TrimStart()
 						End Select
 					End If
@@ -221,7 +221,7 @@ Public Class Form1
 
 			' Pumps UI messages while waiting for the first reply bytes so the form keeps
 			' repainting. The loop also ends if the server closes the connection.
-			While objSocket.Connected AndAlso objSocket.Available = 0
+			While Not objSocket.Poll(10000, SelectMode.SelectRead)
 				Application.DoEvents()
 			End While
 
@@ -231,6 +231,8 @@ Public Class Form1
 				ReDim response(objSocket.Available)
 				iBytesRead = objSocket.Receive(response)
 				SendRequest = System.Text.Encoding.ASCII.GetString(response, 0, iBytesRead)
+			Else
+				Throw New Exception("The server closed the connection without an answer.")
 			End If
 
 			objSocket.Disconnect(True)
@@ -293,7 +295,7 @@ Public Class Form1
 
 		strResponse = SendRequest("GetLicensedProducts")
 
-		arrayResponseTokens = strResponse.Split(":"c)
+		arrayResponseTokens = strResponse.Split(New Char() {":"c}, StringSplitOptions.RemoveEmptyEntries)
 
 		' Clears the old selections because the rows they referred to are about to be replaced.
 		' This keeps later commands from acting on a product that is no longer shown.
@@ -380,7 +382,7 @@ Public Class Form1
 
 		strResponse = SendRequest("GetListOfSettings:" & _SelectedProduct)
 
-		arrayResponseTokens = strResponse.Split(":"c)
+		arrayResponseTokens = strResponse.Split(New Char() {":"c}, StringSplitOptions.RemoveEmptyEntries)
 
 		If arrayResponseTokens(0) <> "BelmeTecLicenseServer" Then
             TextBox1.Text = "Failed to find license server at above address."
@@ -522,7 +524,40 @@ Public Class Form1
     End Sub
 
     Private Sub cmdCloneSettings_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCloneSettings.Click
+        Dim strResponse As String
+        Dim arrayResponseTokens() As String
+        Dim strNewSettings As String
 
+        If _DataMode <> 3 OrElse ListView1.SelectedItems.Count <> 1 Then
+            MsgBox("You must first select a setting to clone.")
+            Exit Sub
+        End If
+
+        strNewSettings = InputBox("Please enter the name of the new settings.", "Clone Settings", "")
+        ' InputBox returns an empty string on Cancel, so Cancel and blank input both send nothing.
+        If (strNewSettings Is Nothing) OrElse (strNewSettings.Length <= 0) Then Exit Sub
+        strResponse = SendRequest("CloneSettings:" & _SelectedProduct & ":" & _SelectedSettings & ":" & strNewSettings)
+
+        arrayResponseTokens = strResponse.Split(":"c)
+
+        If arrayResponseTokens(0) <> "BelmeTecLicenseServer" Then
+            TextBox1.Text = "Failed to find license server at above address."
+            _DataMode = -1
+            SetupInterface()
+            Exit Sub
+        End If
+
+        TextBox1.Text = arrayResponseTokens(1)
+
+        Call cmdListSettings_Click(sender, e)
+    End Sub
+
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        Using sw As New StreamWriter((My.Application.Info.DirectoryPath).TrimEnd("\"c) & "\manager.ini", False)
+            sw.WriteLine("ServerAddress=" & txtServerName.Text)
+            sw.WriteLine("ServerPort=" & txtServerPort.Text)
+            sw.WriteLine("ServerPublicKey=" & txtPublicKey.Text)
+        End Using
     End Sub
 
     Private Sub cmdAddLicense_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAddLicense.Click

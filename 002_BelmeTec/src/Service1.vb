@@ -39,6 +39,11 @@ Public Class Service1
         End Try
     End Sub
 
+    Public Sub New()
+        MyBase.New()
+        InitializeComponent()
+    End Sub
+
     ' The main entry point for the process
     <MTAThread()> _
     <System.Diagnostics.DebuggerNonUserCode()> _
@@ -160,7 +165,7 @@ Public Class Service1
 
             Else
                 ' No AppInfo.INI file.... So we need to create our Properties.
-                _DataFolder = My.Application.Info.DirectoryPath.TrimEnd("\"c) & "\data"
+                _DataFolder = My.Application.Info.DirectoryPath.TrimEnd("\"c) & "\data\"
 
                 ' Check for our Data Folder.
                 If Not IO.Directory.Exists(_DataFolder) Then
@@ -294,14 +299,6 @@ Public Class Service1
                 Exit Sub
             End Try
 
-            Try
-                System.ServiceProcess.ServiceBase.Run(Me)
-            Catch ex As Exception
-                LogEvent("Failed to start servicebase. Description=" & ex.Message, EventLogEntryType.Error)
-                ' Ok we have a problem here....
-                ExitCode = -9
-                Me.Stop()
-            End Try
         End If
     End Sub
 
@@ -527,7 +524,7 @@ Public Class Service1
                                 For Each strFile As String In strFileList
                                     If Not strFile Is Nothing AndAlso strFile.Length > _DataFolder.Length Then
                                         If DebugMode Then LogEvent("Found settings file:" & strFile, EventLogEntryType.Information)
-                                        Dim KeyVal As String = strFile.Substring(_DataFolder.Length)
+                                        Dim KeyVal As String = IO.Path.GetFileName(strFile)
                                         KeyVal = KeyVal.Substring(0, KeyVal.LastIndexOf("."))
                                         strResult &= KeyVal & ":"
                                     End If
@@ -551,7 +548,7 @@ Public Class Service1
                                 For Each strFile As String In strFileList
                                     If Not strFile Is Nothing AndAlso strFile.Length > _DataFolder.Length Then
                                         If DebugMode Then LogEvent("Found settings file:" & strFile, EventLogEntryType.Information)
-                                        Dim KeyVal As String = strFile.Substring(_DataFolder.Length)
+                                        Dim KeyVal As String = IO.Path.GetFileName(strFile)
                                         KeyVal = KeyVal.Substring(0, KeyVal.LastIndexOf("."))
                                         strResult &= KeyVal & ":"
                                     End If
@@ -642,6 +639,18 @@ Public Class Service1
                         Dim SettingSourceFile As String = GetSettingFilePath(InData(4), "" & myManager.LookupProductCode(InData(3)))
                         If IO.File.Exists(SettingSourceFile) Then
                             IO.File.Delete(SettingSourceFile)
+                            strResult = "Success"
+                        Else
+                            strResult = "Failed. Reason=Settings do not exist."
+                        End If
+                    Catch ex As Exception
+                        strResult = "Failed. Reason=" & ex.Message
+                    End Try
+                Case "CloneSettings"
+                    Try
+                        Dim SettingSourceFile As String = GetSettingFilePath(InData(4), InData(3))
+                        If IO.File.Exists(SettingSourceFile) Then
+                            IO.File.Copy(SettingSourceFile, GetSettingFilePath(InData(5), InData(3)))
                             strResult = "Success"
                         Else
                             strResult = "Failed. Reason=Settings do not exist."
