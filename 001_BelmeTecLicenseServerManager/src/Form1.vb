@@ -18,21 +18,25 @@ Public Class Form1
 	Private _SelectedSettings As String
 	Private _SelectedUser As String
 
+    ' The saved connection settings, beside the exe: read on load, written by Save.
+    Private ReadOnly Property ManagerIniFile() As String
+        Get
+            Return (My.Application.Info.DirectoryPath).TrimEnd("\"c) & "\manager.ini"
+        End Get
+    End Property
+
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim strExePath As String
         Dim strLine As String
         Dim arrayTokens() As String
 
         ' ToString(3) shows only the major, minor and build parts of the version.
         Me.Text = "BelmeTec License Server Manager v" & My.Application.Info.Version.ToString(3)
 
-        strExePath = (My.Application.Info.DirectoryPath).TrimEnd("\"c)
-
         txtServerName.Text = My.Computer.Name
 
 		' Read the saved ini file.
-		If File.Exists(strExePath & "\manager.ini") AndAlso FileLen(strExePath & "\manager.ini") > 0 Then
-			Using sr As New StreamReader(strExePath & "\manager.ini")
+		If File.Exists(ManagerIniFile) AndAlso FileLen(ManagerIniFile) > 0 Then
+			Using sr As New StreamReader(ManagerIniFile)
 				Do While Not sr.EndOfStream
 					strLine = sr.ReadLine()
 					strLine = strLine.TrimStart()
@@ -553,7 +557,7 @@ Public Class Form1
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Using sw As New StreamWriter((My.Application.Info.DirectoryPath).TrimEnd("\"c) & "\manager.ini", False)
+        Using sw As New StreamWriter(ManagerIniFile, False)
             sw.WriteLine("ServerAddress=" & txtServerName.Text)
             sw.WriteLine("ServerPort=" & txtServerPort.Text)
             sw.WriteLine("ServerPublicKey=" & txtPublicKey.Text)

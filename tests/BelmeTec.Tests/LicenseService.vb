@@ -25,7 +25,7 @@ Public Class LicenseService
         Loop
     End Sub
 
-    ' The DATAFOLDER above, in the backslash form of the service's own paths.
+    ' The DATAFOLDER above, which appinfo.ini gives in the backslash form of the service's own paths.
     Public ReadOnly Property SettingsFolder As String
         Get
             Return Folder & "/settings/"
