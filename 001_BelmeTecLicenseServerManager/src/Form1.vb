@@ -190,7 +190,7 @@ Public Class Form1
 		Dim iBytesRead As Integer
 		Dim ipe As IPEndPoint
 		Dim iphe As IPHostEntry
-		Dim objSocket As Socket
+		Dim objSocket As Socket = Nothing
 		Dim ipCandidate As IPAddress
 
 		Try
@@ -231,10 +231,13 @@ Public Class Form1
 
 			If objSocket.Available > 0 Then
 				' ReDim takes an upper bound, so the buffer is one byte longer than Available.
-				' Only the iBytesRead bytes actually received are decoded.
-				ReDim response(objSocket.Available)
-				iBytesRead = objSocket.Receive(response)
-				SendRequest = System.Text.Encoding.ASCII.GetString(response, 0, iBytesRead)
+				' Only the iBytesRead bytes actually received are decoded. The server closes the
+				' connection after its answer, so the parts are read until Receive returns 0.
+				Do
+					ReDim response(objSocket.Available)
+					iBytesRead = objSocket.Receive(response)
+					SendRequest &= System.Text.Encoding.ASCII.GetString(response, 0, iBytesRead)
+				Loop While iBytesRead > 0
 			Else
 				Throw New Exception("The server closed the connection without an answer.")
 			End If
@@ -242,6 +245,8 @@ Public Class Form1
 			objSocket.Disconnect(True)
 		Catch ex As Exception
 			SendRequest = "Failed to send network request. Description=" & ex.Message
+		Finally
+			If objSocket IsNot Nothing Then objSocket.Close()
 		End Try
     End Function
 
@@ -362,7 +367,7 @@ Public Class Form1
         arrayResponseTokens = strResponse.Split(":"c)
 
         If arrayResponseTokens(0) = "BelmeTecLicenseServer" Then
-            MsgBox("License has been removed.")
+            MsgBox(If(arrayResponseTokens(1) = "Success", "License has been removed.", "Returned " & arrayResponseTokens(1)))
 
             Call cmdListProducts_Click(sender, e)
         Else
@@ -515,7 +520,8 @@ Public Class Form1
 
 		strResponse = SendRequest("GetSettings:" & _SelectedProduct & ":" & _SelectedSettings)
 
-		arrayResponseTokens = strResponse.Split(":"c)
+		' At most 3 tokens, so a ':' in the settings text stays in the data.
+		arrayResponseTokens = strResponse.Split(New Char() {":"c}, 3)
 
 		If arrayResponseTokens(0) <> "BelmeTecLicenseServer" Then
             TextBox1.Text = "Failed to find license server at above address."

@@ -274,7 +274,6 @@ Public Class Service1
             ' Set up our Watcher
             Try
                 ListenerHelper = New System.Timers.Timer
-                AddHandler ListenerHelper.Elapsed, AddressOf ListenerHelper_Elapsed
                 ' Set the timer interval to 100 milliseconds
                 ListenerHelper.Interval = 100
                 ListenerHelper.Start()
@@ -313,6 +312,7 @@ Public Class Service1
         ' Shut down the listener thread
         StopListener = True
         _CanRun = False
+        If Not _Listener Is Nothing Then _Listener.Stop()
 
         If Not _Thread Is Nothing AndAlso _Thread.IsAlive Then
             If DebugMode Then LogEvent("Waiting for threads to finish.", EventLogEntryType.Information)
