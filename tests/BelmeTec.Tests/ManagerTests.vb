@@ -82,19 +82,19 @@ Public Class ManagerTests
         Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         Listener.Start()
         ' A peer that sends each answer in two parts, 300 ms apart, then closes as the service does.
-        Dim Peer As Task = Task.Run(Sub()
-                                        For Each Answer In {"BelmeTecLicenseServer:1.0.0.0", "BelmeTecLicenseServer:12345-67890-12345", "BelmeTecLicenseServer:"}
-                                            Try
-                                                Using Client As Net.Sockets.Socket = Listener.AcceptSocket()
-                                                    Client.Receive(New Byte(1023) {})
-                                                    Client.Send(Text.Encoding.ASCII.GetBytes(Answer.Substring(0, 10)))
-                                                    Threading.Thread.Sleep(300)
-                                                    Client.Send(Text.Encoding.ASCII.GetBytes(Answer.Substring(10)))
-                                                End Using
-                                            Catch ex As Exception
-                                            End Try
-                                        Next
-                                    End Sub)
+        Task.Run(Sub()
+                      For Each Answer In {"BelmeTecLicenseServer:1.0.0.0", "BelmeTecLicenseServer:12345-67890-12345", "BelmeTecLicenseServer:"}
+                          Try
+                              Using Client As Net.Sockets.Socket = Listener.AcceptSocket()
+                                  Client.Receive(New Byte(1023) {})
+                                  Client.Send(Text.Encoding.ASCII.GetBytes(Answer.Substring(0, 10)))
+                                  Threading.Thread.Sleep(300)
+                                  Client.Send(Text.Encoding.ASCII.GetBytes(Answer.Substring(10)))
+                              End Using
+                          Catch ex As Exception
+                          End Try
+                      Next
+                  End Sub)
         Using Form As BelmeTec_License_Server_Manager.Form1 = OpenForm(CType(Listener.LocalEndpoint, Net.IPEndPoint).Port, "AnyKey")
             Click(Form, "cmdConnect")
             Assert.Equal("Sucessfully connected to server. Version=1.0.0.0" & vbCrLf & "MachineID=12345-67890-12345" & vbCrLf, Form.Controls("TextBox1").Text)
