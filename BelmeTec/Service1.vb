@@ -229,14 +229,14 @@ Public Class Service1
                         For Each strLicense As String In strLicenseList
 
                             If DebugMode AndAlso strLicense <> Nothing Then
-                                Dim LicenseDate As clsLicenseManagement.LicenseData
+                                Dim LicenseDetails As clsLicenseManagement.LicenseData
                                 LogEvent("Found license for product: " & strLicense, EventLogEntryType.Information)
 
-                                LicenseDate = myManager.GetLicenseDetails(strLicense)
-                                LogEvent("  Feature Count: " & LicenseDate.FeatureCount.ToString, EventLogEntryType.Information)
-                                If Not LicenseDate.Features Is Nothing AndAlso LicenseDate.Features.Count > 0 Then
-                                    For iC = 0 To LicenseDate.FeatureCount - 1
-                                        LogEvent("  Feature: " & LicenseDate.Features(iC) & " - Expires: " & LicenseDate.FeatureExpire(iC).ToString & " - Users: " & LicenseDate.FeatureTimes(iC).ToString, EventLogEntryType.Information)
+                                LicenseDetails = myManager.GetLicenseDetails(strLicense)
+                                LogEvent("  Feature Count: " & LicenseDetails.FeatureCount.ToString, EventLogEntryType.Information)
+                                If Not LicenseDetails.Features Is Nothing AndAlso LicenseDetails.Features.Count > 0 Then
+                                    For iC = 0 To LicenseDetails.FeatureCount - 1
+                                        LogEvent("  Feature: " & LicenseDetails.Features(iC) & " - Expires: " & LicenseDetails.FeatureExpire(iC).ToString & " - Users: " & LicenseDetails.FeatureTimes(iC).ToString, EventLogEntryType.Information)
                                     Next
                                 End If
                             End If
@@ -253,16 +253,11 @@ Public Class Service1
                 Exit Sub
             End Try
 
-            Dim hlptr As IPHostEntry
-            Dim LocalAddress As IPAddress
             Dim myLocalEndPoint As IPEndPoint
 
             Try
-                Dim strHost As String = "localhost"
-                hlptr = Dns.GetHostEntry(strHost)
-                LocalAddress = IPAddress.Any
-                Dim iPort As Integer = _Port
-                myLocalEndPoint = New IPEndPoint(LocalAddress, iPort)
+                Dns.GetHostEntry("localhost")
+                myLocalEndPoint = New IPEndPoint(IPAddress.Any, _Port)
             Catch ex As Exception
                 LogEvent("Failed to resolve server address. Description=" & ex.Message, EventLogEntryType.Error)
                 ' Ok we have a problem here....
@@ -518,7 +513,7 @@ Public Class Service1
                     Try
                         Dim strFileList() As String
                         Try
-                            strFileList = IO.Directory.GetFiles(_DataFolder, "*." & InData(3).ToString)
+                            strFileList = IO.Directory.GetFiles(_DataFolder, "*." & InData(3))
                             strResult = ""
                             If Not strFileList Is Nothing AndAlso strFileList.Length > 0 AndAlso Not strFileList(0) Is Nothing Then
                                 For Each strFile As String In strFileList
@@ -542,7 +537,7 @@ Public Class Service1
                     Try
                         Dim strFileList() As String
                         Try
-                            strFileList = IO.Directory.GetFiles(_DataFolder, "*." & myManager.LookupProductCode(InData(3).ToString))
+                            strFileList = IO.Directory.GetFiles(_DataFolder, "*." & myManager.LookupProductCode(InData(3)))
                             strResult = ""
                             If Not strFileList Is Nothing AndAlso strFileList.Length > 0 AndAlso Not strFileList(0) Is Nothing Then
                                 For Each strFile As String In strFileList
@@ -578,7 +573,7 @@ Public Class Service1
                     End Try
                 Case "GetSettingsByID"
                     Try
-                        Dim SettingSourceFile As String = GetSettingFilePath(InData(4), "" & myManager.LookupProductCode(InData(3)))
+                        Dim SettingSourceFile As String = GetSettingFilePath(InData(4), myManager.LookupProductCode(InData(3)))
                         If IO.File.Exists(SettingSourceFile) Then
                             Dim ReadFile As New IO.StreamReader(SettingSourceFile)
                             strResult = "True:" & ReadFile.ReadToEnd()
@@ -594,11 +589,11 @@ Public Class Service1
                     Try
                         Dim SettingSourceFile As String = GetSettingFilePath(InData(4), InData(3))
                         If IO.File.Exists(SettingSourceFile) Then
-                            Dim ReadFile As New IO.StreamWriter(SettingSourceFile, False)
-                            ReadFile.Write(InData(5))
-                            ReadFile.Flush()
-                            ReadFile.Close()
-                            ReadFile.Dispose()
+                            Dim WriteFile As New IO.StreamWriter(SettingSourceFile, False)
+                            WriteFile.Write(InData(5))
+                            WriteFile.Flush()
+                            WriteFile.Close()
+                            WriteFile.Dispose()
                             strResult = "Success."
                         Else
                             strResult = "Failed. Reason=Settings do not exist."
@@ -608,13 +603,13 @@ Public Class Service1
                     End Try
                 Case "SaveSettingsByID"
                     Try
-                        Dim SettingSourceFile As String = GetSettingFilePath(InData(4), "" & myManager.LookupProductCode(InData(3)))
+                        Dim SettingSourceFile As String = GetSettingFilePath(InData(4), myManager.LookupProductCode(InData(3)))
                         If IO.File.Exists(SettingSourceFile) Then
-                            Dim ReadFile As New IO.StreamWriter(SettingSourceFile, False)
-                            ReadFile.Write(InData(5))
-                            ReadFile.Flush()
-                            ReadFile.Close()
-                            ReadFile.Dispose()
+                            Dim WriteFile As New IO.StreamWriter(SettingSourceFile, False)
+                            WriteFile.Write(InData(5))
+                            WriteFile.Flush()
+                            WriteFile.Close()
+                            WriteFile.Dispose()
                             strResult = "Success."
                         Else
                             strResult = "Failed. Reason=Settings do not exist."
@@ -636,7 +631,7 @@ Public Class Service1
                     End Try
                 Case "DeleteSettingsByID"
                     Try
-                        Dim SettingSourceFile As String = GetSettingFilePath(InData(4), "" & myManager.LookupProductCode(InData(3)))
+                        Dim SettingSourceFile As String = GetSettingFilePath(InData(4), myManager.LookupProductCode(InData(3)))
                         If IO.File.Exists(SettingSourceFile) Then
                             IO.File.Delete(SettingSourceFile)
                             strResult = "Success"
