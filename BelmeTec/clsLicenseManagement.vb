@@ -220,12 +220,12 @@ Public Class clsLicenseManagement
     Public Function GetActiveUsers(ByVal ProductName As String) As CurrentLicense()
         'Returns the current licenses checked out for a particular product
         Dim ProductID As Long
-        For Each strLicense As AvailableLicense In _AvailableLicenses
-            If strLicense.ProductName = ProductName Then
-                ProductID = strLicense.ProductID
+        For Each IndivLicense As AvailableLicense In _AvailableLicenses
+            If IndivLicense.ProductName = ProductName Then
+                ProductID = IndivLicense.ProductID
                 Exit For
             End If
-        Next strLicense
+        Next IndivLicense
 
         Dim ReturnList As New List(Of CurrentLicense)
         If ProductID <> 0 Then
@@ -472,13 +472,13 @@ Public Class clsLicenseManagement
         'which can be sent to clients.
         RaiseEvent LogEvent("Getting license string for ProductID: " & ProductId.ToString)
         Dim ReturnString As String = ""
-        For Each DisValue As LicenseData In _Licenses
-            If DisValue.myProductID = ProductId Then
-                RaiseEvent LogEvent("Returning License Information: " & DisValue.myLicenseKey)
-                ReturnString = DisValue.myLicenseKey
+        For Each IndivLicense As LicenseData In _Licenses
+            If IndivLicense.myProductID = ProductId Then
+                RaiseEvent LogEvent("Returning License Information: " & IndivLicense.myLicenseKey)
+                ReturnString = IndivLicense.myLicenseKey
                 Exit For
             End If
-        Next DisValue
+        Next IndivLicense
         Return ReturnString
     End Function
 
