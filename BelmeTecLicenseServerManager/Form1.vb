@@ -21,7 +21,7 @@ Public Class Form1
     ' The saved connection settings, beside the exe: read on load, written by Save.
     Private ReadOnly Property ManagerIniFile() As String
         Get
-            Return (My.Application.Info.DirectoryPath).TrimEnd("\"c) & "\manager.ini"
+            Return My.Application.Info.DirectoryPath.TrimEnd("\"c) & "\manager.ini"
         End Get
     End Property
 
@@ -60,17 +60,17 @@ Public Class Form1
 	End Sub
 
 	Private Sub cmdConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdConnect.Click
-		Dim strRespose As String
+		Dim strResponse As String
 		Dim arrayResponseTokens() As String
 
-        strRespose = SendRequest("GetVersion")
+        strResponse = SendRequest("GetVersion")
 
-        arrayResponseTokens = strRespose.Split(":"c)
+        arrayResponseTokens = strResponse.Split(":"c)
 		If arrayResponseTokens(0) = "BelmeTecLicenseServer" Then
 
 			TextBox1.Text = "Sucessfully connected to server. Version=" & arrayResponseTokens(1) & vbCrLf
-            strRespose = SendRequest("GetMachineID")
-            arrayResponseTokens = strRespose.Split(":"c)
+            strResponse = SendRequest("GetMachineID")
+            arrayResponseTokens = strResponse.Split(":"c)
 
             TextBox1.Text &= "MachineID=" & arrayResponseTokens(1) & vbCrLf
 
